@@ -186,6 +186,31 @@ Public Class FSMovMapServer
         ' order declared above.
         fsx_simconnect.RegisterDataDefineStruct(Of Struct1)(StructDefinitions.Struct1)
         AddHandler fsx_simconnect.OnRecvSimobjectDataBytype, AddressOf fsx_simconnect_OnRecvSimobjectDataBytype
+        AddHandler fsx_simconnect.OnRecvSystemState, AddressOf fsx_simconnect_EventHandler
+
+    End Sub
+
+    ''' <summary>
+    ''' Stores the position for Timer2 as "<lat/lon/heading/altitude/speed>", latitude and longitude
+    ''' as degrees times 1,000,000, heading in whole degrees, altitude in feet, speed in knots. While
+    ''' the GPS flies a plan or a direct-to and no plan was imported from a file, the next waypoint
+    ''' "[ID](lat/lon)" comes before ">". The previous message is kept in oldString.
+    ''' </summary>
+    Private Sub fsx_simconnect_OnRecvSimobjectDataBytype(ByVal sender As SimConnect, ByVal data As SIMCONNECT_RECV_SIMOBJECT_DATA_BYTYPE)
+        If data.dwRequestID = DataRequests.Request_1 Then
+            Dim s1 As Struct1 = CType(data.dwData(0), Struct1)
+            v1 = s1.latitude * 1000000.0
+            v2 = s1.longitude * 1000000.0
+            v3 = Math.Round(s1.heading * 180 / Math.PI) Mod 360
+            v4 = Math.Round(s1.altitude)
+            v5 = Math.Round(s1.ias)
+            Dim strPos As String = "<" & v1.ToString("000000000") & "/" & v2.ToString("000000000") & "/" & v3 & "/" & v4 & "/" & v5
+            If (s1.GPSActFp Or s1.GPSDirTo) And Not mFpMode Then
+                strPos = strPos & "[" & s1.NavID & "](" & (s1.GPSNextLat * 1000000.0).ToString("000000000") & "/" & (s1.GPSNextLon * 1000000.0).ToString("000000000") & ")"
+            End If
+            oldString = strSend
+            strSend = strPos & ">"
+        End If
 
     End Sub
 
@@ -759,6 +784,7 @@ errhandler:
         istatus = 0
         Timer1.Enabled = False
         Timer2.Enabled = False
+        Timer3.Enabled = False
         If Not fsx_simconnect Is Nothing Then
             fsx_simconnect.Dispose()
             fsx_simconnect = Nothing
@@ -840,6 +866,7 @@ errhandler:
                 oldString = ""
                 Button1.Enabled = True
                 Timer2.Enabled = True
+                Timer3.Enabled = True
 
             End If
 
