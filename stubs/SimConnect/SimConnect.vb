@@ -73,6 +73,7 @@ Namespace Global.Microsoft.FlightSimulator.SimConnect
         Private ReadOnly events As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
         Private ReadOnly definitions As New Dictionary(Of Object, List(Of KeyValuePair(Of String, SIMCONNECT_DATATYPE)))
         Private ReadOnly structures As New Dictionary(Of Object, Type)
+        Private Shared ReadOnly wndProc As MethodInfo = GetType(Control).GetMethod("WndProc", BindingFlags.NonPublic Or BindingFlags.Instance)
         Private opened As Boolean
         Private quit As Boolean
 
@@ -210,7 +211,6 @@ Namespace Global.Microsoft.FlightSimulator.SimConnect
         Private Sub Post(ByVal raise As Action)
             answers.Enqueue(raise)
             Dim target As Control = Control.FromHandle(window)
-            Dim wndProc As MethodInfo = GetType(Control).GetMethod("WndProc", BindingFlags.NonPublic Or BindingFlags.Instance)
             target.BeginInvoke(New Action(Sub() wndProc.Invoke(target, New Object() {Message.Create(window, messageId, IntPtr.Zero, IntPtr.Zero)})))
         End Sub
 
