@@ -448,7 +448,7 @@ errhandler:
 
             If strfplines.Length < 5 Then
                 la("Broken flighplan not loaded")
-
+                Exit Sub
 
             End If
 
@@ -603,146 +603,150 @@ errhandler:
 
     ''' <summary>
     ''' Reads an FSX .pln file. Each ATCWaypoint with child nodes gives its id attribute and its
-    ''' WorldPosition text. Exceptions from loading or parsing are not caught in this method.
+    ''' WorldPosition text. A file that cannot be loaded or parsed is logged and not sent.
     ''' </summary>
     Private Sub LoadPlan(ByVal fileName As String)
 
-        Dim document As XmlDocument = New XmlDocument()
+        Try
+            Dim document As XmlDocument = New XmlDocument()
 
-        document.Load(fileName)
+            document.Load(fileName)
 
-        Dim nodes As XmlNodeList
-        nodes = document.SelectNodes("//ATCWaypoint")
+            Dim nodes As XmlNodeList
+            nodes = document.SelectNodes("//ATCWaypoint")
 
-        Dim p As XmlNode
-        Dim i, wpcount, start, ende, latp1, lonp1 As Integer
-        Dim wlat, wlon, wlat1, wlon1, wlonw As Double
+            Dim p As XmlNode
+            Dim i, wpcount, start, ende, latp1, lonp1 As Integer
+            Dim wlat, wlon, wlat1, wlon1, wlonw As Double
 
-        Dim strFpString As String 'initialize flightplan string
-        Dim wplist() As String 'initialize array to store waypoints (IDs as string)
-        Dim wpcoord() As String 'initialize array to store waypoints coordinates (as string)
+            Dim strFpString As String 'initialize flightplan string
+            Dim wplist() As String 'initialize array to store waypoints (IDs as string)
+            Dim wpcoord() As String 'initialize array to store waypoints coordinates (as string)
 
-        Dim pnode As XmlNode
+            Dim pnode As XmlNode
 
-        ReDim wplist(nodes.Count)
-        ReDim wpcoord(nodes.Count)
-        ' The header counts every ATCWaypoint node, including any without child nodes that the
-        ' loop below skips.
-        strFpString = "{" & nodes.Count.ToString
-        wpcount = 0
+            ReDim wplist(nodes.Count)
+            ReDim wpcoord(nodes.Count)
+            ' The header counts every ATCWaypoint node, including any without child nodes that the
+            ' loop below skips.
+            strFpString = "{" & nodes.Count.ToString
+            wpcount = 0
 
 
-        For Each p In nodes
-            If p.HasChildNodes Then
-                wpcount = wpcount + 1
-                pnode = p.FirstChild
+            For Each p In nodes
+                If p.HasChildNodes Then
+                    wpcount = wpcount + 1
+                    pnode = p.FirstChild
 
-                wplist(wpcount - 1) = p.Attributes("id").InnerText
+                    wplist(wpcount - 1) = p.Attributes("id").InnerText
 
-                While Not IsNothing(pnode)
-                    If (pnode.Name = "WorldPosition") Then
-                        wpcoord(wpcount - 1) = pnode.InnerText
-                    End If
-                    pnode = pnode.NextSibling
-                End While
-            End If 'p.HasChildNodes
-        Next p
+                    While Not IsNothing(pnode)
+                        If (pnode.Name = "WorldPosition") Then
+                            wpcoord(wpcount - 1) = pnode.InnerText
+                        End If
+                        pnode = pnode.NextSibling
+                    End While
+                End If 'p.HasChildNodes
+            Next p
 
-        For i = 0 To wpcount - 1
+            For i = 0 To wpcount - 1
 
-            strFpString = strFpString & "[" & wplist(i) & "]"
-            ' Hemisphere letters are found by IndexOf over the whole text, so N/S is handled and
-            ' removed before E/W is searched.
-            start = wpcoord(i).IndexOf("N") 'find Latitude North
-            If start > -1 Then
-                latp1 = wpcoord(i).IndexOf("°")
-                lonp1 = wpcoord(i).IndexOf("'")
-                ende = wpcoord(i).IndexOf(Chr(34))
+                strFpString = strFpString & "[" & wplist(i) & "]"
+                ' Hemisphere letters are found by IndexOf over the whole text, so N/S is handled and
+                ' removed before E/W is searched.
+                start = wpcoord(i).IndexOf("N") 'find Latitude North
+                If start > -1 Then
+                    latp1 = wpcoord(i).IndexOf("°")
+                    lonp1 = wpcoord(i).IndexOf("'")
+                    ende = wpcoord(i).IndexOf(Chr(34))
 
-                ' The text holds the hemisphere letter, degrees before "°", whole minutes before
-                ' "'" and seconds before the double quote. N52° 20' 30.00" gives 52 + 20/60 +
-                ' 30/3600 = 52.341667, sent as 052341667.
-                Dim s1 As String = wpcoord(i).Substring(start + 1, latp1 - start - 1)
-                Dim s2 As String = wpcoord(i).Substring(latp1 + 1, lonp1 - latp1 - 1)
-                Dim s3 As String = wpcoord(i).Substring(lonp1 + 1, ende - lonp1 - 1)
-                Dim s4 As Integer = Integer.Parse(s1, System.Globalization.CultureInfo.InvariantCulture)
-                wlat = Integer.Parse(s2, System.Globalization.CultureInfo.InvariantCulture) / 60
-                wlon = Double.Parse(s3, System.Globalization.CultureInfo.InvariantCulture) / 3600
-                latp1 = (s4 + wlat + wlon) * 1000000
+                    ' The text holds the hemisphere letter, degrees before "°", whole minutes before
+                    ' "'" and seconds before the double quote. N52° 20' 30.00" gives 52 + 20/60 +
+                    ' 30/3600 = 52.341667, sent as 052341667.
+                    Dim s1 As String = wpcoord(i).Substring(start + 1, latp1 - start - 1)
+                    Dim s2 As String = wpcoord(i).Substring(latp1 + 1, lonp1 - latp1 - 1)
+                    Dim s3 As String = wpcoord(i).Substring(lonp1 + 1, ende - lonp1 - 1)
+                    Dim s4 As Integer = Integer.Parse(s1, System.Globalization.CultureInfo.InvariantCulture)
+                    wlat = Integer.Parse(s2, System.Globalization.CultureInfo.InvariantCulture) / 60
+                    wlon = Double.Parse(s3, System.Globalization.CultureInfo.InvariantCulture) / 3600
+                    latp1 = (s4 + wlat + wlon) * 1000000
 
-                strFpString = strFpString & "(" & latp1.ToString("000000000") & "/"
-                ' Removing the latitude through its closing quote makes the next IndexOf calls
-                ' find the longitude's "°", "'" and quote instead of the latitude's.
-                wpcoord(i) = wpcoord(i).Remove(start, ende - start + 1)
+                    strFpString = strFpString & "(" & latp1.ToString("000000000") & "/"
+                    ' Removing the latitude through its closing quote makes the next IndexOf calls
+                    ' find the longitude's "°", "'" and quote instead of the latitude's.
+                    wpcoord(i) = wpcoord(i).Remove(start, ende - start + 1)
 
+                End If
+
+                start = wpcoord(i).IndexOf("S") 'find Latitude South
+                If start > -1 Then
+                    latp1 = wpcoord(i).IndexOf("°")
+                    lonp1 = wpcoord(i).IndexOf("'")
+                    ende = wpcoord(i).IndexOf(Chr(34))
+
+                    Dim s1 As String = wpcoord(i).Substring(start + 1, latp1 - start - 1)
+                    Dim s2 As String = wpcoord(i).Substring(latp1 + 1, lonp1 - latp1 - 1)
+                    Dim s3 As String = wpcoord(i).Substring(lonp1 + 1, ende - lonp1 - 1)
+                    Dim s4 As Integer = Integer.Parse(s1, System.Globalization.CultureInfo.InvariantCulture)
+                    wlat = Integer.Parse(s2, System.Globalization.CultureInfo.InvariantCulture) / 60
+                    wlon = Double.Parse(s3, System.Globalization.CultureInfo.InvariantCulture) / 3600
+                    latp1 = (s4 + wlat + wlon) * -1000000
+
+                    strFpString = strFpString & "(" & latp1.ToString("000000000") & "/"
+                    wpcoord(i) = wpcoord(i).Remove(start, ende - start + 1)
+
+                End If
+
+                start = wpcoord(i).IndexOf("E") 'find Longitude East
+                If start > -1 Then
+                    latp1 = wpcoord(i).IndexOf("°")
+                    lonp1 = wpcoord(i).IndexOf("'")
+                    ende = wpcoord(i).IndexOf(Chr(34))
+
+                    Dim s1 As String = wpcoord(i).Substring(start + 1, latp1 - start - 1)
+                    Dim s2 As String = wpcoord(i).Substring(latp1 + 1, lonp1 - latp1 - 1)
+                    Dim s3 As String = wpcoord(i).Substring(lonp1 + 1, ende - lonp1 - 1)
+                    Dim s4 As Integer = Integer.Parse(s1, System.Globalization.CultureInfo.InvariantCulture)
+                    wlat1 = Integer.Parse(s2, System.Globalization.CultureInfo.InvariantCulture) / 60
+                    wlon1 = Double.Parse(s3, System.Globalization.CultureInfo.InvariantCulture) / 3600
+                    lonp1 = (s4 + wlat1 + wlon1) * 1000000
+
+                    strFpString = strFpString & lonp1.ToString("000000000") & ")"
+
+                End If
+
+                start = wpcoord(i).IndexOf("W") 'find Longitude West
+                If start > -1 Then
+                    latp1 = wpcoord(i).IndexOf("°")
+                    lonp1 = wpcoord(i).IndexOf("'")
+                    ende = wpcoord(i).IndexOf(Chr(34))
+
+                    Dim s1 As String = wpcoord(i).Substring(start + 1, latp1 - start - 1)
+                    Dim s2 As String = wpcoord(i).Substring(latp1 + 1, lonp1 - latp1 - 1)
+                    Dim s3 As String = wpcoord(i).Substring(lonp1 + 1, ende - lonp1 - 1)
+                    Dim s4 As Integer = Integer.Parse(s1, System.Globalization.CultureInfo.InvariantCulture)
+                    wlat1 = Integer.Parse(s2, System.Globalization.CultureInfo.InvariantCulture) / 60
+                    wlon1 = Double.Parse(s3, System.Globalization.CultureInfo.InvariantCulture) / 3600
+                    wlonw = (s4 + wlat1 + wlon1) * -1000000
+
+                    strFpString = strFpString & wlonw.ToString("000000000") & ")"
+
+                End If
+            Next i
+
+            strFpString = strFpString & "}"
+            If strFpString.Length < 3 Then
+                strFpString = "{0["
             End If
 
-            start = wpcoord(i).IndexOf("S") 'find Latitude South
-            If start > -1 Then
-                latp1 = wpcoord(i).IndexOf("°")
-                lonp1 = wpcoord(i).IndexOf("'")
-                ende = wpcoord(i).IndexOf(Chr(34))
 
-                Dim s1 As String = wpcoord(i).Substring(start + 1, latp1 - start - 1)
-                Dim s2 As String = wpcoord(i).Substring(latp1 + 1, lonp1 - latp1 - 1)
-                Dim s3 As String = wpcoord(i).Substring(lonp1 + 1, ende - lonp1 - 1)
-                Dim s4 As Integer = Integer.Parse(s1, System.Globalization.CultureInfo.InvariantCulture)
-                wlat = Integer.Parse(s2, System.Globalization.CultureInfo.InvariantCulture) / 60
-                wlon = Double.Parse(s3, System.Globalization.CultureInfo.InvariantCulture) / 3600
-                latp1 = (s4 + wlat + wlon) * -1000000
-
-                strFpString = strFpString & "(" & latp1.ToString("000000000") & "/"
-                wpcoord(i) = wpcoord(i).Remove(start, ende - start + 1)
-
-            End If
-
-            start = wpcoord(i).IndexOf("E") 'find Longitude East
-            If start > -1 Then
-                latp1 = wpcoord(i).IndexOf("°")
-                lonp1 = wpcoord(i).IndexOf("'")
-                ende = wpcoord(i).IndexOf(Chr(34))
-
-                Dim s1 As String = wpcoord(i).Substring(start + 1, latp1 - start - 1)
-                Dim s2 As String = wpcoord(i).Substring(latp1 + 1, lonp1 - latp1 - 1)
-                Dim s3 As String = wpcoord(i).Substring(lonp1 + 1, ende - lonp1 - 1)
-                Dim s4 As Integer = Integer.Parse(s1, System.Globalization.CultureInfo.InvariantCulture)
-                wlat1 = Integer.Parse(s2, System.Globalization.CultureInfo.InvariantCulture) / 60
-                wlon1 = Double.Parse(s3, System.Globalization.CultureInfo.InvariantCulture) / 3600
-                lonp1 = (s4 + wlat1 + wlon1) * 1000000
-
-                strFpString = strFpString & lonp1.ToString("000000000") & ")"
-
-            End If
-
-            start = wpcoord(i).IndexOf("W") 'find Longitude West
-            If start > -1 Then
-                latp1 = wpcoord(i).IndexOf("°")
-                lonp1 = wpcoord(i).IndexOf("'")
-                ende = wpcoord(i).IndexOf(Chr(34))
-
-                Dim s1 As String = wpcoord(i).Substring(start + 1, latp1 - start - 1)
-                Dim s2 As String = wpcoord(i).Substring(latp1 + 1, lonp1 - latp1 - 1)
-                Dim s3 As String = wpcoord(i).Substring(lonp1 + 1, ende - lonp1 - 1)
-                Dim s4 As Integer = Integer.Parse(s1, System.Globalization.CultureInfo.InvariantCulture)
-                wlat1 = Integer.Parse(s2, System.Globalization.CultureInfo.InvariantCulture) / 60
-                wlon1 = Double.Parse(s3, System.Globalization.CultureInfo.InvariantCulture) / 3600
-                wlonw = (s4 + wlat1 + wlon1) * -1000000
-
-                strFpString = strFpString & wlonw.ToString("000000000") & ")"
-
-            End If
-        Next i
-
-        strFpString = strFpString & "}"
-        If strFpString.Length < 3 Then
-            strFpString = "{0["
-        End If
+            strFpSend = strFpString
 
 
-        strFpSend = strFpString
-
-
-        fpsent = 2
+            fpsent = 2
+        Catch ex As Exception
+            la("Failed to import flightplan")
+        End Try
 
 
     End Sub
@@ -768,6 +772,7 @@ errhandler:
 
     Private Sub Form1_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles MyBase.FormClosed
 
+        restart = False
         closeConnection()
 
     End Sub
@@ -775,11 +780,12 @@ errhandler:
     'close the simlink connection
     Private Sub closeConnection()
 
-        ' istatus becomes 1 only after Timer1 has run against the started listener, so the
-        ' listener is stopped only in that state.
-        If (istatus = 1) Then
+        ' The listener is stopped whether or not Timer1 has set istatus to 1, and the accepted
+        ' client is closed with its stream.
+        If Not tcplistener Is Nothing Then
             tcplistener.Stop()
         End If
+        If Not client Is Nothing Then client.Close()
         oldString = ""
         istatus = 0
         Timer1.Enabled = False
@@ -791,7 +797,8 @@ errhandler:
         End If
         ListBox1.Items.Add("Connection closed")
         ListBox1.SelectedIndex = ListBox1.Items.Count - 1
-        ' restart is set True after socket errors and False on the stop button or simulator exit.
+        ' restart is set True after socket errors and False on the stop button, simulator exit or
+        ' window close.
         ' When True, the server, SimConnect included, starts over at once.
         If restart Then
             StartServer()
@@ -832,8 +839,8 @@ errhandler:
 
     ''' <summary>
     ''' Polls once a second, and while no client waits it marks the server as waiting only once.
-    ''' Timer1 keeps running after a client connects, so a later connection replaces client and
-    ''' stream, and only the newest client receives data.
+    ''' Timer1 keeps running after a client connects, so a later connection closes and replaces
+    ''' client and stream, and only the newest client receives data.
     ''' </summary>
     Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick
 
@@ -851,6 +858,7 @@ errhandler:
             Exit Sub
 
         End If
+        If Not client Is Nothing Then client.Close()
         client = tcplistener.AcceptTcpClient
         stream = client.GetStream
 

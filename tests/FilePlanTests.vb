@@ -23,6 +23,11 @@ Public Class FilePlanTests
     <Fact>
     Public Sub PlnFileGivesThePlanMessage()
         Assert.Equal(PlnMessage, PlanSent("LoadPlan", "a.pln", Pln))
+
+        Using h As New Harness
+            h.LoadFile("LoadPlan", h.Write("b.pln", Pln.Take(3).ToArray))
+            Assert.True(h.Logged("Failed to import flightplan"))
+        End Using
     End Sub
 
     <Fact>
