@@ -186,7 +186,7 @@ Public Class FSMovMapServer
         ' order declared above.
         fsx_simconnect.RegisterDataDefineStruct(Of Struct1)(StructDefinitions.Struct1)
         AddHandler fsx_simconnect.OnRecvSimobjectDataBytype, AddressOf fsx_simconnect_OnRecvSimobjectDataBytype
-        AddHandler fsx_simconnect.OnRecvSystemState, AddressOf fsx_simconnect_EventHandler
+        AddHandler fsx_simconnect.OnRecvSystemState, AddressOf fsx_simconnect_OnRecvSystemState
 
     End Sub
 
@@ -224,7 +224,7 @@ Public Class FSMovMapServer
 
     End Sub
 
-    Private Sub fsx_simconnect_EventHandler(ByVal sender As SimConnect, ByVal recEvent As SIMCONNECT_RECV_SYSTEM_STATE)
+    Private Sub fsx_simconnect_OnRecvSystemState(ByVal sender As SimConnect, ByVal recEvent As SIMCONNECT_RECV_SYSTEM_STATE)
 
 
         If (recEvent.szString > "") Then
@@ -258,7 +258,7 @@ Public Class FSMovMapServer
     ''' <summary>
     ''' Appends a log line and selects it so the list scrolls to the newest entry.
     ''' </summary>
-    Private Sub la(ByVal obj)
+    Private Sub AddToLog(ByVal obj)
         ListBox1.Items.Add(obj)
         ListBox1.SelectedIndex = ListBox1.Items.Count - 1
     End Sub
@@ -341,12 +341,12 @@ Public Class FSMovMapServer
         ' Strings never assigned are Nothing, which equals "" here, so this catches an airport ID
         ' that was never matched.
         If startLAT = "" Then
-            la("Departure airport not found in Airport List")
+            AddToLog("Departure airport not found in Airport List")
             Exit Sub
 
         End If
         If strendapID = "" Then
-            la("Arrival airport not found in Airport List")
+            AddToLog("Arrival airport not found in Airport List")
             Exit Sub
         End If
 
@@ -400,11 +400,11 @@ Public Class FSMovMapServer
         mFpMode = True
         ' Timer2 sends the plan on two ticks, 500 ms apart, before clearing it.
         fpsent = 2
-        la("Level-D flightplan loaded")
+        AddToLog("Level-D flightplan loaded")
         Exit Sub
 
 errhandler:
-        la("Could not load Level-D flightplan")
+        AddToLog("Could not load Level-D flightplan")
 
     End Sub
 
@@ -447,7 +447,7 @@ errhandler:
             End If
 
             If strfplines.Length < 5 Then
-                la("Broken flighplan not loaded")
+                AddToLog("Broken flighplan not loaded")
                 Exit Sub
 
             End If
@@ -457,7 +457,7 @@ errhandler:
                 ' output header uses this count.
                 lnum = Integer.Parse(strfplines(2), System.Globalization.CultureInfo.InvariantCulture)
             Catch ex As Exception
-                la("Error 1 loading flightplan")
+                AddToLog("Error 1 loading flightplan")
                 Exit Sub
             End Try
 
@@ -482,7 +482,7 @@ errhandler:
             Loop Until i = strfplines.Length - 2
 
             If i = strfplines.Length - 2 Then
-                la("Error 2 loading flightplan")
+                AddToLog("Error 2 loading flightplan")
             End If
 
             Do
@@ -594,9 +594,9 @@ errhandler:
             mFpMode = True
 
             fpsent = 2
-            la("PMDG flightplan loaded")
+            AddToLog("PMDG flightplan loaded")
         Catch ex As Exception
-            la("Failed to import flightplan")
+            AddToLog("Failed to import flightplan")
         End Try
 
     End Sub 'LoadRTEPlan
@@ -745,7 +745,7 @@ errhandler:
 
             fpsent = 2
         Catch ex As Exception
-            la("Failed to import flightplan")
+            AddToLog("Failed to import flightplan")
         End Try
 
 
@@ -770,7 +770,7 @@ errhandler:
 
     End Sub
 
-    Private Sub Form1_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles MyBase.FormClosed
+    Private Sub FSMovMapServer_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles MyBase.FormClosed
 
         restart = False
         closeConnection()
