@@ -10,16 +10,16 @@ Imports System.Xml
 Public Class FSMovMapServer
 
     Public ServerIP As IPAddress
-    Public h1 As Integer
+    Public addressCount As Integer
     Public h2 As Integer
     Public h3 As Integer
     Public h4 As Integer
-    Public fpsent As Byte = 0
-    Public v1 As Double
-    Public v2 As Double
-    Public v3 As Double
-    Public v4 As Double
-    Public v5 As Double
+    Public fpSendsLeft As Byte = 0
+    Public latitude As Double
+    Public longitude As Double
+    Public heading As Double
+    Public altitude As Double
+    Public speed As Double
     Dim tcplistener
     Public istatus As Integer = 0
     Dim client As TcpClient
@@ -45,16 +45,16 @@ Public Class FSMovMapServer
         fsx_simconnect = Nothing
         Dim host As String = Dns.GetHostName()
         Dim localHostInfo As IPAddress() = Dns.GetHostByName(host).AddressList
-        h1 = localHostInfo.Length
+        addressCount = localHostInfo.Length
         ListBox2.Items.Clear()
-        If h1 > 0 Then
+        If addressCount > 0 Then
             Dim i As Integer
-            For i = 0 To h1 - 1
+            For i = 0 To addressCount - 1
                 ServerIP = localHostInfo(i)
                 ListBox2.Items.Add(ServerIP.ToString)
             Next
 
-        Else 'h1 > 0
+        Else 'addressCount > 0
             ListBox1.Items.Add("ERROR: Could not resolve ServerIP")
         End If
         Button2.Enabled = False
@@ -92,19 +92,19 @@ Public Class FSMovMapServer
             Exit Sub
         End If
         Dim localHostInfo As IPAddress() = Dns.GetHostByName(Dns.GetHostName()).AddressList
-        h1 = localHostInfo.Length
+        addressCount = localHostInfo.Length
         ListBox2.Items.Clear()
-        If h1 > 0 Then
+        If addressCount > 0 Then
             ListBox1.Items.Add("Starting Server...")
             ListBox1.SelectedIndex = ListBox1.Items.Count - 1
             Dim i As Integer
-            For i = 0 To h1 - 1
+            For i = 0 To addressCount - 1
                 ServerIP = localHostInfo(i)
                 ListBox2.Items.Add(ServerIP.ToString)
             Next
             tcplistener.Start()
             Timer1.Enabled = True
-        Else 'h1 > 0
+        Else 'addressCount > 0
             ListBox1.Items.Add("ERROR: Could not resolve ServerIP")
             ListBox1.SelectedIndex = ListBox1.Items.Count - 1
         End If
@@ -199,12 +199,12 @@ Public Class FSMovMapServer
     Private Sub fsx_simconnect_OnRecvSimobjectDataBytype(ByVal sender As SimConnect, ByVal data As SIMCONNECT_RECV_SIMOBJECT_DATA_BYTYPE)
         If data.dwRequestID = DataRequests.Request_1 Then
             Dim s1 As Struct1 = CType(data.dwData(0), Struct1)
-            v1 = s1.latitude * 1000000.0
-            v2 = s1.longitude * 1000000.0
-            v3 = Math.Round(s1.heading * 180 / Math.PI) Mod 360
-            v4 = Math.Round(s1.altitude)
-            v5 = Math.Round(s1.ias)
-            Dim strPos As String = "<" & v1.ToString("000000000") & "/" & v2.ToString("000000000") & "/" & v3 & "/" & v4 & "/" & v5
+            latitude = s1.latitude * 1000000.0
+            longitude = s1.longitude * 1000000.0
+            heading = Math.Round(s1.heading * 180 / Math.PI) Mod 360
+            altitude = Math.Round(s1.altitude)
+            speed = Math.Round(s1.ias)
+            Dim strPos As String = "<" & latitude.ToString("000000000") & "/" & longitude.ToString("000000000") & "/" & heading & "/" & altitude & "/" & speed
             If (s1.GPSActFp Or s1.GPSDirTo) And Not mFpMode Then
                 strPos = strPos & "[" & s1.NavID & "](" & (s1.GPSNextLat * 1000000.0).ToString("000000000") & "/" & (s1.GPSNextLon * 1000000.0).ToString("000000000") & ")"
             End If
@@ -220,7 +220,7 @@ Public Class FSMovMapServer
     ''' </summary>
     Private Sub fsx_simconnect_FPEventHandler(ByVal sender As SimConnect, ByVal recEvent As SIMCONNECT_RECV_EVENT)
         strFpSend = "{0}"
-        fpsent = 4
+        fpSendsLeft = 4
 
     End Sub
 
@@ -399,7 +399,7 @@ Public Class FSMovMapServer
         strFpSend = strFpString
         mFpMode = True
         ' Timer2 sends the plan on two ticks, 500 ms apart, before clearing it.
-        fpsent = 2
+        fpSendsLeft = 2
         AddToLog("Level-D flightplan loaded")
         Exit Sub
 
@@ -593,7 +593,7 @@ errhandler:
             strFpSend = strFpString
             mFpMode = True
 
-            fpsent = 2
+            fpSendsLeft = 2
             AddToLog("PMDG flightplan loaded")
         Catch ex As Exception
             AddToLog("Failed to import flightplan")
@@ -743,7 +743,7 @@ errhandler:
             strFpSend = strFpString
 
 
-            fpsent = 2
+            fpSendsLeft = 2
         Catch ex As Exception
             AddToLog("Failed to import flightplan")
         End Try
@@ -911,14 +911,14 @@ errhandler:
         Try
 
             If (stream.CanWrite) Then
-                ' fpsent counts how many more ticks repeat the plan: 2 after a file import, 4
+                ' fpSendsLeft counts how many more ticks repeat the plan: 2 after a file import, 4
                 ' after a flight plan event. The plan goes out before the position within the same
                 ' tick.
                 If strFpSend > "" Then
                     Dim sendBytesFp As [Byte]() = Encoding.ASCII.GetBytes(strFpSend)
                     stream.Write(sendBytesFp, 0, sendBytesFp.Length)
-                    fpsent = fpsent - 1
-                    If fpsent < 1 Then
+                    fpSendsLeft = fpSendsLeft - 1
+                    If fpSendsLeft < 1 Then
                         strFpSend = ""
                         stream.Flush()
                     End If
