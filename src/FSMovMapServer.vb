@@ -273,7 +273,7 @@ Public Class FSMovMapServer
         ' errhandler and leaves strFpSend as it was.
         On Error GoTo errhandler
 
-        Dim j, a, i, f, ap1, ap2 As Integer
+        Dim j, pointCount, i, f, ap1, ap2 As Integer
         Dim reader As System.IO.StreamReader
 
         Dim strFpString As String
@@ -281,7 +281,7 @@ Public Class FSMovMapServer
         Dim strstartap As String
         Dim strendap As String
         Dim strstartapID As String
-        Dim strendapID As String
+        Dim endLAT As String
         Dim startLAT As String
         Dim startLON As String
         Dim endLON As String
@@ -291,7 +291,7 @@ Public Class FSMovMapServer
         strendap = "NF"
         ' The count starts at 2 for departure and arrival, and each "W," line adds one, so three
         ' waypoints give "{5".
-        a = 2
+        pointCount = 2
 
         For i = 0 To strarray.Length - 1
 
@@ -311,7 +311,7 @@ Public Class FSMovMapServer
                 End If
 
                 If strarray(i).StartsWith("W,") Then
-                    a = a + 1
+                    pointCount = pointCount + 1
 
                 End If
             End If
@@ -320,8 +320,8 @@ Public Class FSMovMapServer
         'open up allist to get airport coordinates 
         reader = System.IO.File.OpenText("allist.dat")
         ' allist.dat is opened from the working directory. After a line equal to an airport ID,
-        ' the next two lines are taken as its latitude and longitude. For the arrival, strendapID
-        ' holds the latitude line. If an ID occurs more than once, the last match wins.
+        ' the next two lines are taken as its latitude and longitude. If an ID occurs more
+        ' than once, the last match wins.
         Do While reader.Peek <> -1
             strAptLine = reader.ReadLine()
             If strAptLine = strstartap Then
@@ -330,7 +330,7 @@ Public Class FSMovMapServer
             End If
 
             If strAptLine = strendap Then
-                strendapID = reader.ReadLine()
+                endLAT = reader.ReadLine()
                 endLON = reader.ReadLine()
             End If
 
@@ -345,7 +345,7 @@ Public Class FSMovMapServer
             Exit Sub
 
         End If
-        If strendapID = "" Then
+        If endLAT = "" Then
             AddToLog("Arrival airport not found in Airport List")
             Exit Sub
         End If
@@ -354,7 +354,7 @@ Public Class FSMovMapServer
         ' coordinates are degrees times 1,000,000 as 9-digit text: 52.5 becomes 052500000 and
         ' -9.25 becomes -009250000. Airport coordinates from allist.dat are inserted as stored,
         ' with no scaling.
-        strFpString = "{" & a.ToString & "[" & strstartap & "](" & startLAT & "/" & startLON & ")"
+        strFpString = "{" & pointCount.ToString & "[" & strstartap & "](" & startLAT & "/" & startLON & ")"
 
 
         For j = 0 To strarray.Length - 1
@@ -395,7 +395,7 @@ Public Class FSMovMapServer
             End If
 
         Next j
-        strFpString = strFpString & "[" & strendap & "](" & strendapID & "/" & endLON & ")}"
+        strFpString = strFpString & "[" & strendap & "](" & endLAT & "/" & endLON & ")}"
         strFpSend = strFpString
         mFpMode = True
         ' Timer2 sends the plan on two ticks, 500 ms apart, before clearing it.
@@ -414,13 +414,13 @@ errhandler:
         Dim reader As System.IO.StreamReader
         Dim lnum, i As Integer
         Dim posBreak As Integer = 0
-        Dim csys As Boolean = False
+        Dim isLevelD As Boolean = False
         Dim strfplines() As String
 
         Try
             i = 0
             posBreak = 0
-            csys = False
+            isLevelD = False
             'count the lines and put them in the array 
             reader = System.IO.File.OpenText(fN)
             Do While reader.Peek <> -1
@@ -433,7 +433,7 @@ errhandler:
                 ReDim Preserve strfplines(i)
                 strfplines(i - 1) = reader.ReadLine()
                 If strfplines(i - 1).StartsWith("H,") Then
-                    csys = True
+                    isLevelD = True
                 End If
 
             Loop
@@ -441,7 +441,7 @@ errhandler:
 
             ' A file with any line starting "H," is treated as Level-D and handed over whole.
             ' Anything else is read as PMDG.
-            If csys Then
+            If isLevelD Then
                 LoadLDFp(strfplines)
                 Exit Sub
             End If
@@ -515,7 +515,7 @@ errhandler:
             Dim c As Integer
             Dim wlat As Double
             Dim wlon As Double
-            Dim wname As String
+            Dim coordText As String
             Dim wposBreak As Integer
             Dim coord1 As Integer
 
@@ -533,8 +533,8 @@ errhandler:
                     'ignore everything up to and including N
                     waypcoord(c) = waypcoord(c).Substring(posBreak + 2)
                     coord1 = waypcoord(c).IndexOf(" ")
-                    wname = waypcoord(c).Substring(0, coord1 - 1)
-                    wlat = Double.Parse(wname, System.Globalization.CultureInfo.InvariantCulture) * 1000000
+                    coordText = waypcoord(c).Substring(0, coord1 - 1)
+                    wlat = Double.Parse(coordText, System.Globalization.CultureInfo.InvariantCulture) * 1000000
                     ' Assigning the Double to an Integer rounds to the nearest whole number, with
                     ' halves going to even.
                     coord1 = wlat
@@ -547,8 +547,8 @@ errhandler:
                     'ignore everything up to and including S
                     waypcoord(c) = waypcoord(c).Substring(posBreak + 2)
                     wposBreak = waypcoord(c).IndexOf(" ")
-                    wname = waypcoord(c).Substring(0, wposBreak - 1)
-                    wlat = Double.Parse(wname, System.Globalization.CultureInfo.InvariantCulture) * -1000000
+                    coordText = waypcoord(c).Substring(0, wposBreak - 1)
+                    wlat = Double.Parse(coordText, System.Globalization.CultureInfo.InvariantCulture) * -1000000
                     coord1 = wlat
 
                     strFpString = strFpString & "(" & coord1.ToString("000000000") & "/"
@@ -562,8 +562,8 @@ errhandler:
                     waypcoord(c) = waypcoord(c).Substring(posBreak + 2)
 
                     wposBreak = waypcoord(c).IndexOf(" ")
-                    wname = waypcoord(c).Substring(0, wposBreak - 1)
-                    wlon = Double.Parse(wname, System.Globalization.CultureInfo.InvariantCulture) * 1000000
+                    coordText = waypcoord(c).Substring(0, wposBreak - 1)
+                    wlon = Double.Parse(coordText, System.Globalization.CultureInfo.InvariantCulture) * 1000000
                     coord1 = wlon
 
                     strFpString = strFpString & coord1.ToString("000000000") & ")"
@@ -575,8 +575,8 @@ errhandler:
                     waypcoord(c) = waypcoord(c).Substring(posBreak + 2)
 
                     wposBreak = waypcoord(c).IndexOf(" ")
-                    wname = waypcoord(c).Substring(0, wposBreak - 1)
-                    wlon = Double.Parse(wname, System.Globalization.CultureInfo.InvariantCulture) * -1000000
+                    coordText = waypcoord(c).Substring(0, wposBreak - 1)
+                    wlon = Double.Parse(coordText, System.Globalization.CultureInfo.InvariantCulture) * -1000000
                     coord1 = wlon
 
                     strFpString = strFpString & coord1.ToString("000000000") & ")"
@@ -617,7 +617,7 @@ errhandler:
 
             Dim p As XmlNode
             Dim i, wpcount, start, ende, latp1, lonp1 As Integer
-            Dim wlat, wlon, wlat1, wlon1, wlonw As Double
+            Dim latMinutes, latSeconds, lonMinutes, lonSeconds, wlonw As Double
 
             Dim strFpString As String 'initialize flightplan string
             Dim wplist() As String 'initialize array to store waypoints (IDs as string)
@@ -666,10 +666,10 @@ errhandler:
                     Dim s1 As String = wpcoord(i).Substring(start + 1, latp1 - start - 1)
                     Dim s2 As String = wpcoord(i).Substring(latp1 + 1, lonp1 - latp1 - 1)
                     Dim s3 As String = wpcoord(i).Substring(lonp1 + 1, ende - lonp1 - 1)
-                    Dim s4 As Integer = Integer.Parse(s1, System.Globalization.CultureInfo.InvariantCulture)
-                    wlat = Integer.Parse(s2, System.Globalization.CultureInfo.InvariantCulture) / 60
-                    wlon = Double.Parse(s3, System.Globalization.CultureInfo.InvariantCulture) / 3600
-                    latp1 = (s4 + wlat + wlon) * 1000000
+                    Dim degrees As Integer = Integer.Parse(s1, System.Globalization.CultureInfo.InvariantCulture)
+                    latMinutes = Integer.Parse(s2, System.Globalization.CultureInfo.InvariantCulture) / 60
+                    latSeconds = Double.Parse(s3, System.Globalization.CultureInfo.InvariantCulture) / 3600
+                    latp1 = (degrees + latMinutes + latSeconds) * 1000000
 
                     strFpString = strFpString & "(" & latp1.ToString("000000000") & "/"
                     ' Removing the latitude through its closing quote makes the next IndexOf calls
@@ -687,10 +687,10 @@ errhandler:
                     Dim s1 As String = wpcoord(i).Substring(start + 1, latp1 - start - 1)
                     Dim s2 As String = wpcoord(i).Substring(latp1 + 1, lonp1 - latp1 - 1)
                     Dim s3 As String = wpcoord(i).Substring(lonp1 + 1, ende - lonp1 - 1)
-                    Dim s4 As Integer = Integer.Parse(s1, System.Globalization.CultureInfo.InvariantCulture)
-                    wlat = Integer.Parse(s2, System.Globalization.CultureInfo.InvariantCulture) / 60
-                    wlon = Double.Parse(s3, System.Globalization.CultureInfo.InvariantCulture) / 3600
-                    latp1 = (s4 + wlat + wlon) * -1000000
+                    Dim degrees As Integer = Integer.Parse(s1, System.Globalization.CultureInfo.InvariantCulture)
+                    latMinutes = Integer.Parse(s2, System.Globalization.CultureInfo.InvariantCulture) / 60
+                    latSeconds = Double.Parse(s3, System.Globalization.CultureInfo.InvariantCulture) / 3600
+                    latp1 = (degrees + latMinutes + latSeconds) * -1000000
 
                     strFpString = strFpString & "(" & latp1.ToString("000000000") & "/"
                     wpcoord(i) = wpcoord(i).Remove(start, ende - start + 1)
@@ -706,10 +706,10 @@ errhandler:
                     Dim s1 As String = wpcoord(i).Substring(start + 1, latp1 - start - 1)
                     Dim s2 As String = wpcoord(i).Substring(latp1 + 1, lonp1 - latp1 - 1)
                     Dim s3 As String = wpcoord(i).Substring(lonp1 + 1, ende - lonp1 - 1)
-                    Dim s4 As Integer = Integer.Parse(s1, System.Globalization.CultureInfo.InvariantCulture)
-                    wlat1 = Integer.Parse(s2, System.Globalization.CultureInfo.InvariantCulture) / 60
-                    wlon1 = Double.Parse(s3, System.Globalization.CultureInfo.InvariantCulture) / 3600
-                    lonp1 = (s4 + wlat1 + wlon1) * 1000000
+                    Dim degrees As Integer = Integer.Parse(s1, System.Globalization.CultureInfo.InvariantCulture)
+                    lonMinutes = Integer.Parse(s2, System.Globalization.CultureInfo.InvariantCulture) / 60
+                    lonSeconds = Double.Parse(s3, System.Globalization.CultureInfo.InvariantCulture) / 3600
+                    lonp1 = (degrees + lonMinutes + lonSeconds) * 1000000
 
                     strFpString = strFpString & lonp1.ToString("000000000") & ")"
 
@@ -724,10 +724,10 @@ errhandler:
                     Dim s1 As String = wpcoord(i).Substring(start + 1, latp1 - start - 1)
                     Dim s2 As String = wpcoord(i).Substring(latp1 + 1, lonp1 - latp1 - 1)
                     Dim s3 As String = wpcoord(i).Substring(lonp1 + 1, ende - lonp1 - 1)
-                    Dim s4 As Integer = Integer.Parse(s1, System.Globalization.CultureInfo.InvariantCulture)
-                    wlat1 = Integer.Parse(s2, System.Globalization.CultureInfo.InvariantCulture) / 60
-                    wlon1 = Double.Parse(s3, System.Globalization.CultureInfo.InvariantCulture) / 3600
-                    wlonw = (s4 + wlat1 + wlon1) * -1000000
+                    Dim degrees As Integer = Integer.Parse(s1, System.Globalization.CultureInfo.InvariantCulture)
+                    lonMinutes = Integer.Parse(s2, System.Globalization.CultureInfo.InvariantCulture) / 60
+                    lonSeconds = Double.Parse(s3, System.Globalization.CultureInfo.InvariantCulture) / 3600
+                    wlonw = (degrees + lonMinutes + lonSeconds) * -1000000
 
                     strFpString = strFpString & wlonw.ToString("000000000") & ")"
 
