@@ -467,7 +467,7 @@ errhandler:
             strFpString = "{" & lnum.ToString
             ' The fifth line is the first waypoint's name. Its coordinate line is the first later
             ' line starting with "1 N" or "1 S".
-            waypnames(0) = (strfplines(4))
+            waypnames(0) = strfplines(4)
             i = 4
 
             Dim nb As Boolean = False
@@ -865,8 +865,6 @@ errhandler:
 
         Try
             If (stream.CanRead) Then
-
-                Dim message(client.ReceiveBufferSize) As Byte
 
                 ListBox1.Items.Add("Client connected")
                 ListBox1.SelectedIndex = ListBox1.Items.Count - 1
